@@ -71,7 +71,7 @@ unsigned long MAPISendMail(void *session, void *hwnd, MapiMessage *message, unsi
     int i, fd;
 
     (void)session; (void)hwnd; (void)flags; (void)reserved;
-    if (outbox) {
+    if (outbox && *outbox) {
         snprintf(eml, sizeof eml, "%s/mail-XXXXXX.eml", outbox);
         fd = mkstemps(eml, 4);
         if (fd >= 0)
