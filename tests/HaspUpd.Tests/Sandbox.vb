@@ -32,7 +32,7 @@ Public MustInherit Class Sandbox
 
     ''' <summary>
     ''' Runs action, closing each message box that it shows; returns their texts as the boxes show them,
-    ''' up to the first NUL.
+    ''' up to the first NUL. Mono's message box keeps its text in the field msgbox_text.
     ''' </summary>
     Protected Function Answering(ByVal action As Action) As List(Of String)
         Dim texts As New List(Of String)
