@@ -1,6 +1,7 @@
 /* Helpers shared by the C stand-ins for the Windows DLLs in this folder. */
 #include <ctype.h>
 #include <string.h>
+#include <strings.h>
 
 /* Windows paths use backslashes; read them as slashes, as MONO_IOMAP does for the managed side. */
 static inline void unix_path(char *dst, const char *src, size_t size)
@@ -21,6 +22,17 @@ static inline char *trim(char *s)
     while (end > s && isspace((unsigned char)end[-1]))
         *--end = '\0';
     return s;
+}
+
+/* The trimmed value of a name=value line whose name, ignoring case, is name; else NULL. Cuts the
+   line at its '='. */
+static inline char *value_of(char *line, const char *name)
+{
+    char *value = strchr(line, '=');
+    if (!value)
+        return NULL;
+    *value++ = '\0';
+    return strcasecmp(trim(line), name) == 0 ? trim(value) : NULL;
 }
 
 /* Copies at most size-1 characters of src and the terminating NUL; returns the characters copied. */

@@ -5,7 +5,6 @@
    library reports them. Built as EcCmd.dll, an ELF shared object under that name, beside HaspUpd.exe. */
 #include <stdio.h>
 #include <stdlib.h>
-#include <strings.h>
 #include <libxml/parser.h>
 #include <libxml/tree.h>
 #include "common.h"
@@ -25,13 +24,9 @@ static int read_value(const char *file, const char *name, char *buf, size_t size
     if (!f)
         return 0;
     while (fgets(line, sizeof line, f)) {
-        value = strchr(line, '=');
-        if (value) {
-            *value++ = '\0';
-            if (strcasecmp(trim(line), name) == 0) {
-                copy_out(buf, trim(value), size);
-                break;
-            }
+        if ((value = value_of(line, name)) != NULL) {
+            copy_out(buf, value, size);
+            break;
         }
     }
     fclose(f);
@@ -48,7 +43,7 @@ static int key_value(const char *name, char *buf, size_t size)
 /* Writes the key file again with its updates line set to count. */
 static int write_updates(long count)
 {
-    char text[16384] = "", line[1024], name[1024], *eq;
+    char text[16384] = "", line[1024], name[1024];
     const char *key = getenv("ECCMD_KEY");
     int found = 0;
     FILE *f = fopen(key, "r");
@@ -57,13 +52,9 @@ static int write_updates(long count)
         return 0;
     while (fgets(line, sizeof line, f)) {
         copy_out(name, line, sizeof name);
-        eq = strchr(name, '=');
-        if (eq) {
-            *eq = '\0';
-            if (strcasecmp(trim(name), "updates") == 0) {
-                snprintf(line, sizeof line, "updates=%ld\n", count);
-                found = 1;
-            }
+        if (value_of(name, "updates")) {
+            snprintf(line, sizeof line, "updates=%ld\n", count);
+            found = 1;
         }
         strncat(text, line, sizeof text - strlen(text) - 1);
     }

@@ -1,7 +1,6 @@
 /* Stand-in for kernel32.dll: GetPrivateProfileStringA, the ini reader that frmMain_Load calls.
    Built as libkernel32.so beside HaspUpd.exe, where Mono looks for Lib "kernel32". */
 #include <stdio.h>
-#include <strings.h>
 #include "common.h"
 
 int GetPrivateProfileStringA(const char *section, const char *key, const char *def,
@@ -21,12 +20,9 @@ int GetPrivateProfileStringA(const char *section, const char *key, const char *d
                 if (value)
                     *value = '\0';
                 in_section = strcasecmp(trim(name + 1), section) == 0;
-            } else if (in_section && (value = strchr(name, '=')) != NULL) {
-                *value++ = '\0';
-                if (strcasecmp(trim(name), key) == 0) {
-                    fclose(f);
-                    return (int)copy_out(ret, trim(value), size > 0 ? (size_t)size : 0);
-                }
+            } else if (in_section && (value = value_of(name, key)) != NULL) {
+                fclose(f);
+                return (int)copy_out(ret, value, size > 0 ? (size_t)size : 0);
             }
         }
         fclose(f);
