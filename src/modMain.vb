@@ -326,17 +326,17 @@ Module modMain
       ' Code 1 (user cancel) shows nothing here, but MailTo still returns False.
       If lintError > 1 Then MessageBox.Show("MAPISendMail failed: error number " & lintError, "MailTo")
 
-      ' DestroyStructure frees the strings StructureToPtr allocated, so it must run before
-      ' FreeHGlobal.
-      System.Runtime.InteropServices.Marshal.DestroyStructure(lmessage.recips, GetType(MapiRecipDesc))
-      System.Runtime.InteropServices.Marshal.FreeHGlobal(lmessage.recips)
-      System.Runtime.InteropServices.Marshal.DestroyStructure(lmessage.files, GetType(MapiFileDesc))
-      System.Runtime.InteropServices.Marshal.FreeHGlobal(lmessage.files)
-
       ' True only for 0. If an exception occurs, the function returns the default False.
       MailTo = lintError = 0
     Catch ex As Exception
       MessageBox.Show(ex.Message, "MailTo")
+    Finally
+      ' DestroyStructure frees the strings StructureToPtr allocated, so it must run before
+      ' FreeHGlobal. Both also run when the mail call throws.
+      System.Runtime.InteropServices.Marshal.DestroyStructure(lmessage.recips, GetType(MapiRecipDesc))
+      System.Runtime.InteropServices.Marshal.FreeHGlobal(lmessage.recips)
+      System.Runtime.InteropServices.Marshal.DestroyStructure(lmessage.files, GetType(MapiFileDesc))
+      System.Runtime.InteropServices.Marshal.FreeHGlobal(lmessage.files)
     End Try
 
   End Function
