@@ -53,7 +53,7 @@ Module modMain
     Public name As String
     Public address As String
     Public eIDSize As Integer
-    Public enTryID As IntPtr
+    Public entryID As IntPtr
 
   End Class
 
