@@ -305,8 +305,7 @@ Module modMain
 
       lrecipient = New MapiRecipDesc()
       lrecipient.recipClass = MAPI_TO
-      Dim lwork As String = "license@vendor.example"
-      lrecipient.name = lwork
+      lrecipient.name = "license@vendor.example"
       ' False because the freshly allocated block holds no earlier strings to free.
       System.Runtime.InteropServices.Marshal.StructureToPtr(lrecipient, lmessage.recips, False)
 
@@ -322,7 +321,7 @@ Module modMain
       System.Runtime.InteropServices.Marshal.StructureToPtr(lfileDescription, lmessage.files, False)
 
       '0=success, 1=user cancel, 2=late cancel(?), 13=user abort
-      lintError = MAPISendMail(New IntPtr(0), New IntPtr(0), lmessage, MAPI_DIALOG, 0)
+      lintError = MAPISendMail(IntPtr.Zero, IntPtr.Zero, lmessage, MAPI_DIALOG, 0)
       ' Code 1 (user cancel) shows nothing here, but MailTo still returns False.
       If lintError > 1 Then MessageBox.Show("MAPISendMail failed: error number " & lintError, "MailTo")
 
