@@ -76,7 +76,7 @@ Module modMain
   ''' Wrapper for the native call. Calls with eight arguments (plus the optional flag) bind here. It
   ''' returns the native status unchanged.
   ''' </summary>
-  Public Function Hwk(ByVal vlngOp As Integer, ByVal vstrPin1 As String, ByVal vstrPin2 As String, ByVal vstrPin3 As String, ByVal vstrPin4 As String, ByRef rstrPout1 As String, ByRef rstrPout2 As String, ByRef rstrPout3 As String, Optional ByVal vblnDummy As Boolean = False) As Short
+  Public Function Hwk(ByVal vlngOp As Integer, ByVal vstrPin1 As String, ByVal vstrPin2 As String, ByVal vstrPin3 As String, ByVal vstrPin4 As String, ByRef rstrPout1 As String, ByRef rstrPout2 As String, ByRef rstrPout3 As String, Optional ByVal vblnNoMsg As Boolean = False) As Short
 
     Dim lintStat As Short
     Dim lstrMerr As String
@@ -87,9 +87,9 @@ Module modMain
     lstrMerr = Space(255)
     lintStat = Hwk(vlngOp, vstrPin1, vstrPin2, vstrPin3, vstrPin4, rstrPout1, rstrPout2, rstrPout3, lstrMerr)
     rstrPout1 = NullTrim(rstrPout1) : rstrPout2 = NullTrim(rstrPout2) : rstrPout3 = NullTrim(rstrPout3)
-    ' Only statuses below -1 raise a message, and vblnDummy suppresses even that. Statuses 0, -1
+    ' Only statuses below -1 raise a message, and vblnNoMsg suppresses even that. Statuses 0, -1
     ' and positive ones return silently, so callers must check the result.
-    If lintStat < -1 And Not vblnDummy Then Msg(lstrMerr)
+    If lintStat < -1 And Not vblnNoMsg Then Msg(lstrMerr)
 
     Hwk = lintStat
 
