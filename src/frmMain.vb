@@ -86,11 +86,9 @@ Public Class frmMain
 
     Private Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim lngRes As Integer
-        Dim strTmp As String
         Dim strFile As String
 
         ' Inizializza path Valvano (senza EC 2008)
-        strTmp = ""
         ' GetPrivateProfileString writes into a preallocated buffer, so 4096 spaces give it room;
         ' the return value counts the characters copied and is used to cut off the padding.
         gstrEcPath = Space(4096)

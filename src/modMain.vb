@@ -123,7 +123,6 @@ Module modMain
     Dim lstrOut As String = ""
     Dim lintStat As Short
     Dim lstrFileVer1 As String = "", lstrFileVer2 As String = ""
-    Dim lintPosM1 As Integer = 0, lintPosM2 As Integer = 0
     Dim xml As New XmlDocument
 
 
